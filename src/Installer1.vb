@@ -39,7 +39,7 @@ Imports System.Configuration.Install
         root = "Software" & "\" & REG_KEY_COMPANY & "\" & REG_KEY_APPNAME
 
         errstep = "002"
-        rule2 = New RegistryAccessRule("EveryOne", RegistryRights.FullControl, InheritanceFlags.None, PropagationFlags.None, AccessControlType.Allow)
+        rule2 = New RegistryAccessRule("Everyone", RegistryRights.FullControl, InheritanceFlags.None, PropagationFlags.None, AccessControlType.Allow)
         If rule2 Is Nothing Then
             Throw New InstallException("インストール中にエラーが発生しました(000)。")
         End If
