@@ -25,11 +25,11 @@ Imports System.Configuration.Install
         Dim name As String = Context.Parameters("name")
         Dim installDir As String = Context.Parameters("dir")
 
-        Dim keyRoot2 As RegistryKey = Nothing
+        Dim keyRoot As RegistryKey = Nothing
         Dim val_firstboot As String = "True"
 
-        Dim security2 As RegistrySecurity = Nothing
-        Dim rule2 As RegistryAccessRule = Nothing
+        Dim security As RegistrySecurity = Nothing
+        Dim rule As RegistryAccessRule = Nothing
 
         Dim errstep As String = "001"
         Dim errstep2 As String = "000"
@@ -39,68 +39,68 @@ Imports System.Configuration.Install
         root = "Software" & "\" & REG_KEY_COMPANY & "\" & REG_KEY_APPNAME
 
         errstep = "002"
-        rule2 = New RegistryAccessRule("Everyone", RegistryRights.FullControl, InheritanceFlags.None, PropagationFlags.None, AccessControlType.Allow)
-        If rule2 Is Nothing Then
+        rule = New RegistryAccessRule("Everyone", RegistryRights.FullControl, InheritanceFlags.None, PropagationFlags.None, AccessControlType.Allow)
+        If rule Is Nothing Then
             Throw New InstallException("インストール中にエラーが発生しました(000)。")
         End If
 
         errstep = "003"
-        keyRoot2 = Registry.LocalMachine.OpenSubKey(root, True)
+        keyRoot = Registry.LocalMachine.OpenSubKey(root, True)
 
         errstep = "004"
-        If Not keyRoot2 Is Nothing Then
+        If Not keyRoot Is Nothing Then
             errstep2 = "AAA"
-            security2 = keyRoot2.GetAccessControl(AccessControlSections.All)
-            security2.AddAccessRule(rule2)
-            keyRoot2.SetAccessControl(security2)
+            security = keyRoot.GetAccessControl(AccessControlSections.All)
+            security.AddAccessRule(rule)
+            keyRoot.SetAccessControl(security)
         Else
             errstep2 = "BBB"
-            security2 = New RegistrySecurity()
-            security2.AddAccessRule(rule2)
-            keyRoot2 = Registry.LocalMachine.CreateSubKey(root, RegistryKeyPermissionCheck.ReadWriteSubTree, security2)
+            security = New RegistrySecurity()
+            security.AddAccessRule(rule)
+            keyRoot = Registry.LocalMachine.CreateSubKey(root, RegistryKeyPermissionCheck.ReadWriteSubTree, security)
         End If
 
         errstep = "007"
-        If keyRoot2 Is Nothing Then
+        If keyRoot Is Nothing Then
             Throw New InstallException("インストール中にエラーが発生しました(001)。")
         End If
 
         errstep = "008"
         errmsg = REG_VAL_INSTALLROOT & ":" & installDir & ":" & val_firstboot & ":" & CShort(1) & ":" & root
-        keyRoot2.SetValue(REG_VAL_INSTALLROOT, installDir, RegistryValueKind.String)
+        keyRoot.SetValue(REG_VAL_INSTALLROOT, installDir, RegistryValueKind.String)
 
         errstep = "009"
         errmsg = REG_VAL_FIRSTBOOT & ":" & val_firstboot & ":" & CShort(1) & ":" & root
-        keyRoot2.SetValue(REG_VAL_FIRSTBOOT, val_firstboot, RegistryValueKind.String)
+        keyRoot.SetValue(REG_VAL_FIRSTBOOT, val_firstboot, RegistryValueKind.String)
 
         errstep = "010"
-        keyRoot2.Close()
-        keyRoot2 = Nothing
+        keyRoot.Close()
+        keyRoot = Nothing
 
 
         errstep = "011"
-        If Not rule2 Is Nothing Then
-            rule2 = Nothing
+        If Not rule Is Nothing Then
+            rule = Nothing
         End If
-        If security2 Is Nothing Then
+        If security Is Nothing Then
             Exit Sub
         Else
-            security2 = Nothing
+            security = Nothing
         End If
         Exit Sub
 ErrExit:
         errmsg = Err.Description
-        If Not keyRoot2 Is Nothing Then
-            keyRoot2.Close()
-            keyRoot2 = Nothing
+        If Not keyRoot Is Nothing Then
+            keyRoot.Close()
+            keyRoot = Nothing
         End If
 
-        If Not rule2 Is Nothing Then
-            rule2 = Nothing
+        If Not rule Is Nothing Then
+            rule = Nothing
         End If
 
-        If Not security2 Is Nothing Then
-            security2 = Nothing
+        If Not security Is Nothing Then
+            security = Nothing
         End If
 
         MsgBox("インストール中にエラーが発生しました。(" & errstep & "," & errstep2 & "," & errmsg & ")")
