@@ -66,11 +66,11 @@ Imports System.Configuration.Install
         End If
 
         errstep = "008"
-        errmsg = REG_VAL_INSTALLROOT & ":" & installDir & ":" & val_firstboot & ":" & CShort(1) & ":" & root
+        errmsg = REG_VAL_INSTALLROOT & ":" & installDir & ":" & val_firstboot & ":" & RegistryValueKind.String & ":" & root
         keyRoot.SetValue(REG_VAL_INSTALLROOT, installDir, RegistryValueKind.String)
 
         errstep = "009"
-        errmsg = REG_VAL_FIRSTBOOT & ":" & val_firstboot & ":" & CShort(1) & ":" & root
+        errmsg = REG_VAL_FIRSTBOOT & ":" & val_firstboot & ":" & RegistryValueKind.String & ":" & root
         keyRoot.SetValue(REG_VAL_FIRSTBOOT, val_firstboot, RegistryValueKind.String)
 
         errstep = "010"
